@@ -37,10 +37,14 @@ Public Class SqlServerTests
     End Sub
 
     <Fact>
-    Public Sub ConfigureDatabaseWarnsWithNoServerNamed()
+    Public Sub ConfigureDatabaseWarnsBeforeConnecting()
         Using Form As PackInstallerForm = Open()
             Form.BtnSelectPack.Tag = GetType(SqlServerTests).Assembly.Location
             Assert.Equal({"Selecciona el nom del SQl"}, Run(Form, "Encriptar"))
+
+            Form.ComboSQL.Text = "localhost"
+            Form.BtnSelectPack.Tag = IO.Path.Combine(NewFolder(), "gone.Key")
+            Assert.Equal({"Fitxer no seleccionat"}, Run(Form, "Encriptar"))
             Assert.False(Form.ProgressBar.Visible)
         End Using
     End Sub
