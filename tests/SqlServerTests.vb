@@ -28,7 +28,7 @@ Public Class SqlServerTests
         Using Form As PackInstallerForm = Open()
             Form.ComboSQL.Text = "localhost"
             Assert.Empty(Run(Form, "DBCombo_DropDown"))
-            Assert.Subset(Form.DBCombo.Items.Cast(Of String)().ToList().ToHashSet(), New HashSet(Of String) From {"master", "shop_a", "shop_b"})
+            Assert.Superset(New HashSet(Of String) From {"master", "shop_a", "shop_b"}, Form.DBCombo.Items.Cast(Of String)().ToHashSet())
 
             Form.ComboSQL.Text = "localhost,1"
             Assert.StartsWith("No es pot connectar al SQL", Run(Form, "DBCombo_DropDown").Single())

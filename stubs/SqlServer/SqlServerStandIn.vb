@@ -84,9 +84,9 @@ Module SqlServerStandIn
                 Command.CommandText = "DELETE FROM sys.databases"
                 Command.ExecuteNonQuery()
                 Command.CommandText = "INSERT INTO sys.databases (name) VALUES (@name)"
+                Dim Name As SqliteParameter = Command.Parameters.Add("@name", DbType.String)
                 For Each File As String In Directory.GetFiles(DataFolder, "*.db").OrderBy(Function(F) F)
-                    Command.Parameters.Clear()
-                    Command.Parameters.AddWithValue("@name", Path.GetFileNameWithoutExtension(File))
+                    Name.Value = Path.GetFileNameWithoutExtension(File)
                     Command.ExecuteNonQuery()
                 Next
                 Command.Parameters.Clear()
@@ -98,8 +98,8 @@ Module SqlServerStandIn
                             Reply.Write(BitConverter.GetBytes(CUShort(Reader.FieldCount)), 0, 2)
                             For I As Integer = 0 To Reader.FieldCount - 1
                                 Reply.Write(New Byte() {0, 0, 0, 0, 1, 0, &HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34}, 0, 14)
-                                Dim Name As Byte() = BVarChar(Reader.GetName(I))
-                                Reply.Write(Name, 0, Name.Length)
+                                Dim Column As Byte() = BVarChar(Reader.GetName(I))
+                                Reply.Write(Column, 0, Column.Length)
                             Next
                             Dim Rows As Integer = 0
                             While Reader.Read()
