@@ -100,7 +100,7 @@ Partial Public Class PackInstallerForm
             _Cadena_Enter = "" & _Cadena_Enter
         End If
 
-        Dim _Cadena_Enter_1 As Byte() = System.Text.Encoding.ASCII.GetBytes(_Cadena_Enter.Replace("Database=master", Clave).Replace("'test'", TxtKey.Text.Replace("'", "''")))
+        Dim _Cadena_Enter_1 As Byte() = System.Text.Encoding.UTF8.GetBytes(_Cadena_Enter.Replace("Database=master", Clave).Replace("'test'", TxtKey.Text.Replace("'", "''")))
 
 
         Dim DES As System.Security.Cryptography.TripleDESCryptoServiceProvider = New System.Security.Cryptography.TripleDESCryptoServiceProvider()
@@ -264,7 +264,7 @@ Partial Public Class PackInstallerForm
             ProgressBar.Value += 1
             Application.DoEvents()
 
-            Dim RUNSQL As String = System.Text.Encoding.ASCII.GetString(Desencriptar_Bytes(BtnSelectPack.Tag.ToString))
+            Dim RUNSQL As String = System.Text.Encoding.UTF8.GetString(Desencriptar_Bytes(BtnSelectPack.Tag.ToString))
 
             Msg.Text = ""
             ProgressBar.Value += 1

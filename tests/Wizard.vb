@@ -38,7 +38,7 @@ Public Module Wizard
 
     Public Function Decrypt(ByVal Form As PackInstallerForm, ByVal File As String) As String
         Dim Bytes As Byte() = GetType(PackInstallerForm).GetMethod("Desencriptar_Bytes", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form, {File})
-        Return Text.Encoding.ASCII.GetString(Bytes)
+        Return Text.Encoding.UTF8.GetString(Bytes)
     End Function
 
     Public Function NewFolder() As String

@@ -40,7 +40,7 @@ Public Class WizardTests
     Public Sub GenerateKeyFilesEncryptsTheScript()
         Dim Folder As String = NewFolder()
         Dim Script As String = IO.Path.Combine(Folder, "build.sql")
-        IO.File.WriteAllText(Script, "UPDATE T SET A='test' --(**)--" & vbCrLf & "GO")
+        IO.File.WriteAllText(Script, "UPDATE T SET A='test', B='Configuració' --(**)--" & vbCrLf & "GO")
         Using Form As PackInstallerForm = Open()
             Assert.Equal({"Fitxer no seleccionat"}, Run(Form, "BtnEncode_Click"))
             Assert.Single(IO.Directory.GetFiles(Folder))
@@ -49,11 +49,11 @@ Public Class WizardTests
             Form.TxtKey.Text = "it's"
             Dim KeyFile As String = IO.Path.Combine(Folder, "build.it's.Key")
             Assert.Equal({"File encrypted in " & KeyFile & ", please upload, uncompress, and finally run setup."}, Run(Form, "BtnEncode_Click"))
-            Assert.Equal("UPDATE T SET A=it''s " & vbCrLf & "GO", Decrypt(Form, KeyFile))
+            Assert.Equal("UPDATE T SET A=it''s, B='Configuració' " & vbCrLf & "GO", Decrypt(Form, KeyFile))
 
             Form.TxtKey.Text = ""
             Run(Form, "BtnEncode_Click")
-            Assert.Equal("UPDATE T SET A= " & vbCrLf & "GO", Decrypt(Form, IO.Path.Combine(Folder, "build.txt")))
+            Assert.Equal("UPDATE T SET A=, B='Configuració' " & vbCrLf & "GO", Decrypt(Form, IO.Path.Combine(Folder, "build.txt")))
         End Using
     End Sub
 
