@@ -148,7 +148,7 @@ Partial Public Class PackInstallerForm
     End Function
 
 
-    Private Sub Encriptar(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnSetup.Click
+    Private Sub BtnSetup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnSetup.Click
 
         If ComboSQL.Text = "" Then
             Dim A1 As DialogResult
@@ -379,7 +379,7 @@ Partial Public Class PackInstallerForm
     End Sub
 
 
-    Private Sub form_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub PackInstallerForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         If Environment.CommandLine.Contains("-SETUP-") Then
 

@@ -40,11 +40,11 @@ Public Class SqlServerTests
     Public Sub ConfigureDatabaseWarnsBeforeConnecting()
         Using Form As PackInstallerForm = Open()
             Form.BtnSelectPack.Tag = GetType(SqlServerTests).Assembly.Location
-            Assert.Equal({"Selecciona el nom del SQl"}, Run(Form, "Encriptar"))
+            Assert.Equal({"Selecciona el nom del SQl"}, Run(Form, "BtnSetup_Click"))
 
             Form.ComboSQL.Text = "localhost"
             Form.BtnSelectPack.Tag = IO.Path.Combine(NewFolder(), "gone.Key")
-            Assert.Equal({"Fitxer no seleccionat"}, Run(Form, "Encriptar"))
+            Assert.Equal({"Fitxer no seleccionat"}, Run(Form, "BtnSetup_Click"))
             Assert.False(Form.ProgressBar.Visible)
         End Using
     End Sub
@@ -58,12 +58,12 @@ Public Class SqlServerTests
             Form.ComboSQL.Text = "localhost"
             Form.DBCombo.Text = "shop_c"
             Form.BtnSelectPack.Tag = KeyFile
-            Dim Shown As String = Run(Form, "Encriptar").Single()
+            Dim Shown As String = Run(Form, "BtnSetup_Click").Single()
             Assert.StartsWith("No es pot crear la base de datos", Shown)
             Assert.EndsWith("near ""shop_c"": syntax error", Shown)
 
             Form.DBCombo.Text = "shop_d"
-            Assert.EndsWith("no such table: ConfigBdDesSQLTCol", Run(Form, "Encriptar").Single())
+            Assert.EndsWith("no such table: ConfigBdDesSQLTCol", Run(Form, "BtnSetup_Click").Single())
         End Using
     End Sub
 
