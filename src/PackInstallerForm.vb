@@ -116,10 +116,10 @@ Partial Public Class PackInstallerForm
 
     End Function
 
-    Private Function CV(ByVal TB As DataTable, ByVal C As String) As String
+    Private Function ConfigValue(ByVal TB As DataTable, ByVal ColumnName As String) As String
 
-        If TB.Select("ColumnName='" & C & "'").Count = 1 Then
-            Return TB.Select("ColumnName='" & C & "'")(0)("Value").ToString
+        If TB.Select("ColumnName='" & ColumnName & "'").Count = 1 Then
+            Return TB.Select("ColumnName='" & ColumnName & "'")(0)("Value").ToString
         Else
             Return ""
         End If
@@ -335,7 +335,7 @@ Partial Public Class PackInstallerForm
             ProgressBar.Value += 1
             Application.DoEvents()
 
-            sqlcmd.CommandText = "" & CV(TBDB, "")
+            sqlcmd.CommandText = "" & ConfigValue(TBDB, "")
             sqlcmd.ExecuteNonQuery()
             ProgressBar.Value += 1
             Application.DoEvents()
@@ -345,7 +345,7 @@ Partial Public Class PackInstallerForm
             ProgressBar.Value += 1
             Application.DoEvents()
 
-            sqlcmd.CommandText = "" & CV(TBDB, "")
+            sqlcmd.CommandText = "" & ConfigValue(TBDB, "")
             sqlcmd.ExecuteNonQuery()
             ProgressBar.Value += 1
             Application.DoEvents()
