@@ -37,15 +37,14 @@ Partial Public Class PackInstallerForm
             SQLConnect.Open()
 
         Catch ex As Exception
-            Dim A2 As DialogResult
-            A2 = MessageBox.Show("No es pot connectar al SQL" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            MessageBox.Show("No es pot connectar al SQL" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return '***   S'ha de tornar per fora***
         End Try
 
 
         Dim Adaptador As New SqlDataAdapter("SELECT name AS 'DataBase' FROM sys.databases", SQLConnect)
         Dim TBDB As New DataTable("DB")
-        Dim Files As Integer = Adaptador.Fill(TBDB)
+        Adaptador.Fill(TBDB)
 
 
         Dim Dr As DataRow
@@ -151,14 +150,12 @@ Partial Public Class PackInstallerForm
     Private Sub BtnSetup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnSetup.Click
 
         If ComboSQL.Text = "" Then
-            Dim A1 As DialogResult
-            A1 = MessageBox.Show("Selecciona el nom del SQl", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            MessageBox.Show("Selecciona el nom del SQl", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Exit Sub
         End If
 
         If BtnSelectPack.Tag = "" OrElse Not IO.File.Exists(BtnSelectPack.Tag) Then
-            Dim A1 As DialogResult
-            A1 = MessageBox.Show("Fitxer no seleccionat", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            MessageBox.Show("Fitxer no seleccionat", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Exit Sub
         End If
 
@@ -182,8 +179,7 @@ Partial Public Class PackInstallerForm
         Try
             sqlConn.Open()
         Catch ex As Exception
-            Dim A2 As DialogResult
-            A2 = MessageBox.Show("No es pot connectar al SQL" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            MessageBox.Show("No es pot connectar al SQL" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End Try
 
@@ -198,7 +194,7 @@ Partial Public Class PackInstallerForm
 
             Dim TBDB As New DataTable()
             Dim Adaptador As New SqlDataAdapter("SELECT * FROM [ConfigBdDesSQLTCol] WHERE [ExecSQL]<>0 AND [ExecFitxer]=0", sqlConn)
-            Dim Files As Integer = Adaptador.Fill(TBDB)
+            Adaptador.Fill(TBDB)
             ProgressBar.Value += 1
             Application.DoEvents()
 
@@ -305,8 +301,7 @@ Partial Public Class PackInstallerForm
                 If ex.InnerException IsNot Nothing Then
                     msg_ &= vbCrLf & ex.InnerException.Message
                 End If
-                Dim A3 As DialogResult
-                A3 = MessageBox.Show("No es pot crear la base de datos" & vbCrLf & vbCrLf & msg_, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                MessageBox.Show("No es pot crear la base de datos" & vbCrLf & vbCrLf & msg_, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End Try
 
             ProgressBar.Visible = False
@@ -361,8 +356,7 @@ Partial Public Class PackInstallerForm
             If ex.InnerException IsNot Nothing Then
                 msg_ &= vbCrLf & ex.InnerException.Message
             End If
-            Dim A3 As DialogResult
-            A3 = MessageBox.Show("No es pot crear la base de datos" & vbCrLf & vbCrLf & msg_, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            MessageBox.Show("No es pot crear la base de datos" & vbCrLf & vbCrLf & msg_, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
 
         ProgressBar.Visible = False
@@ -371,8 +365,7 @@ Partial Public Class PackInstallerForm
 
 
         If Not RollBack Then
-            Dim A5 As DialogResult
-            A5 = MessageBox.Show("Todo asdasdasdasdasdasdas los tickets fueron cerrados", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
+            MessageBox.Show("Todo asdasdasdasdasdasdas los tickets fueron cerrados", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.None)
             Me.Close()
         End If
 
@@ -400,25 +393,21 @@ Partial Public Class PackInstallerForm
     Private Sub BtnEncode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnEncode.Click
 
         If BtnSelectPack.Tag = "" OrElse Not IO.File.Exists(BtnSelectPack.Tag) Then
-            Dim A1 As DialogResult
-            A1 = MessageBox.Show("Fitxer no seleccionat", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            MessageBox.Show("Fitxer no seleccionat", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Exit Sub
         End If
 
         Try
             If Not String.IsNullOrEmpty(TxtKey.Text) Then
                 IO.File.WriteAllBytes(IO.Path.ChangeExtension(BtnSelectPack.Tag.ToString, TxtKey.Text & ".Key"), Encriptar_Bytes(BtnSelectPack.Tag.ToString))
-                Dim A1 As DialogResult
-                A1 = MessageBox.Show("File encrypted in " & IO.Path.ChangeExtension(BtnSelectPack.Tag.ToString, TxtKey.Text & ".Key") & ", please upload, uncompress, and finally run setup.")
+                MessageBox.Show("File encrypted in " & IO.Path.ChangeExtension(BtnSelectPack.Tag.ToString, TxtKey.Text & ".Key") & ", please upload, uncompress, and finally run setup.")
             Else
                 IO.File.WriteAllBytes(IO.Path.ChangeExtension(BtnSelectPack.Tag.ToString, ".txt"), Encriptar_Bytes(BtnSelectPack.Tag.ToString))
-                Dim A1 As DialogResult
-                A1 = MessageBox.Show("File encrypted in " & IO.Path.ChangeExtension(BtnSelectPack.Tag.ToString, ".txt") & ", please upload, uncompress, and finally run setup.")
+                MessageBox.Show("File encrypted in " & IO.Path.ChangeExtension(BtnSelectPack.Tag.ToString, ".txt") & ", please upload, uncompress, and finally run setup.")
             End If
 
         Catch ex As Exception
-            Dim A1 As DialogResult
-            A1 = MessageBox.Show("Þrror:" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            MessageBox.Show("Þrror:" & vbCrLf & vbCrLf & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 
