@@ -74,7 +74,7 @@ Partial Public Class PackInstallerForm
         'http://www.codeproject.com/Articles/11774/Simplest-C-AES-Encrypt-Decrypt
 
         Dim MD5 As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create()
-        Dim _Cadena_Enter As Byte() = IO.File.ReadAllBytes(dato)
+        Dim _Bytes_Enter As Byte() = IO.File.ReadAllBytes(dato)
 
         Dim DES As System.Security.Cryptography.TripleDESCryptoServiceProvider = New System.Security.Cryptography.TripleDESCryptoServiceProvider()
         Dim DESDecrypter As System.Security.Cryptography.ICryptoTransform = DES.CreateDecryptor( _
@@ -82,7 +82,7 @@ Partial Public Class PackInstallerForm
            , Encoding.ASCII.GetBytes(Convert.ToBase64String(MD5.ComputeHash(System.Text.Encoding.Default.GetBytes("USUARIO_APO")))))
         Dim StreamSalida As New MemoryStream()
         Dim CryptoStream As New System.Security.Cryptography.CryptoStream(StreamSalida, DESDecrypter, System.Security.Cryptography.CryptoStreamMode.Write)
-        CryptoStream.Write(_Cadena_Enter, 0, _Cadena_Enter.Length)
+        CryptoStream.Write(_Bytes_Enter, 0, _Bytes_Enter.Length)
         CryptoStream.FlushFinalBlock() ' Make sure the buffer is flushed.
         Return StreamSalida.ToArray()
 
@@ -99,7 +99,7 @@ Partial Public Class PackInstallerForm
             _Cadena_Enter = "" & _Cadena_Enter
         End If
 
-        Dim _Cadena_Enter_1 As Byte() = System.Text.Encoding.UTF8.GetBytes(_Cadena_Enter.Replace("Database=master", Clave).Replace("'test'", TxtKey.Text.Replace("'", "''")))
+        Dim _Bytes_Enter As Byte() = System.Text.Encoding.UTF8.GetBytes(_Cadena_Enter.Replace("Database=master", Clave).Replace("'test'", TxtKey.Text.Replace("'", "''")))
 
 
         Dim DES As System.Security.Cryptography.TripleDESCryptoServiceProvider = New System.Security.Cryptography.TripleDESCryptoServiceProvider()
@@ -109,7 +109,7 @@ Partial Public Class PackInstallerForm
         Dim StreamSalida As New MemoryStream()
         Dim CryptoStream As New System.Security.Cryptography.CryptoStream(StreamSalida, DESEncrypter, System.Security.Cryptography.CryptoStreamMode.Write)
 
-        CryptoStream.Write(_Cadena_Enter_1, 0, _Cadena_Enter_1.Length)
+        CryptoStream.Write(_Bytes_Enter, 0, _Bytes_Enter.Length)
         CryptoStream.FlushFinalBlock() ' Make sure the buffer is flushed.
         Return StreamSalida.ToArray()
 
@@ -132,7 +132,7 @@ Partial Public Class PackInstallerForm
         'http://www.codeproject.com/Articles/4855/Password-protect-an-XML-file
         'TripleDESCryptoServiceProvider - uses triple DES. It is simple to use and I found it to be very memory effective.
 
-        Dim Byte_Encriptat As Byte() = System.Text.Encoding.Unicode.GetBytes(dato)
+        Dim _Bytes_Enter As Byte() = System.Text.Encoding.Unicode.GetBytes(dato)
 
         Dim DES As System.Security.Cryptography.TripleDESCryptoServiceProvider = New System.Security.Cryptography.TripleDESCryptoServiceProvider()
         Dim DESEncrypter As System.Security.Cryptography.ICryptoTransform = DES.CreateEncryptor( _
@@ -140,7 +140,7 @@ Partial Public Class PackInstallerForm
             , Encoding.ASCII.GetBytes(Convert.ToBase64String(MD5.ComputeHash(System.Text.Encoding.Default.GetBytes("USUARIO_APO")))))
         Dim StreamSalida As New MemoryStream()
         Dim CryptoStream As New System.Security.Cryptography.CryptoStream(StreamSalida, DESEncrypter, System.Security.Cryptography.CryptoStreamMode.Write)
-        CryptoStream.Write(Byte_Encriptat, 0, Byte_Encriptat.Length)
+        CryptoStream.Write(_Bytes_Enter, 0, _Bytes_Enter.Length)
         CryptoStream.FlushFinalBlock() ' Make sure the buffer is flushed.
         Return Convert.ToBase64String(StreamSalida.ToArray())
 
