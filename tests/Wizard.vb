@@ -1,6 +1,9 @@
 ' Drives the wizard as the program builds it: the form, its own handlers, and the dialogs they open.
 Public Module Wizard
 
+    ' Finds private instance members: the form's handlers and cipher, and the text of Mono's message box.
+    Private Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+
     Public Function Open() As PackInstallerForm
         Dim Form As New PackInstallerForm()
         Form.Show()
@@ -12,7 +15,6 @@ Public Module Wizard
     ' dialog opens the file named by Choose, or is cancelled when there is none.
     Public Function Run(ByVal Form As PackInstallerForm, ByVal Handler As String, Optional ByVal Choose As String = Nothing) As List(Of String)
         Dim Shown As New List(Of String)
-        Dim Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Dim Closer As New Timer() With {.Interval = 100}
         AddHandler Closer.Tick,
             Sub()
@@ -37,7 +39,7 @@ Public Module Wizard
     End Function
 
     Public Function Decrypt(ByVal Form As PackInstallerForm, ByVal File As String) As String
-        Dim Bytes As Byte() = GetType(PackInstallerForm).GetMethod("Desencriptar_Bytes", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form, {File})
+        Dim Bytes As Byte() = GetType(PackInstallerForm).GetMethod("Desencriptar_Bytes", Flags).Invoke(Form, {File})
         Return Text.Encoding.UTF8.GetString(Bytes)
     End Function
 
